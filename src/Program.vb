@@ -131,7 +131,7 @@ Partial Friend Module Program
 
     Private Sub CreateShortcuts(targetFolder As String)
         Try
-            Dim shell As Object = CreateObject("WScript.Shell", "")
+            Dim shell As Object = CreateObject("WScript.Shell")
             Dim desktopFolder = Environment.GetFolderPath(Environment.SpecialFolder.DesktopDirectory)
 
             CreateShortcut(shell, desktopFolder, targetFolder, "OPOS.exe", "OPOS.lnk", "OPOS System")
