@@ -151,8 +151,7 @@ Partial Friend Module Program
             File.Delete(shortcutPath)
         End If
 
-        Dim shellType = shell.GetType()
-        Dim shortcut = shellType.InvokeMember("CreateShortcut", BindingFlags.InvokeMethod, Nothing, shell, New Object() {shortcutPath})
+        Dim shortcut = shell.GetType().InvokeMember("CreateShortcut", BindingFlags.InvokeMethod, Nothing, shell, New Object() {shortcutPath})
         Dim shortcutType = shortcut.GetType()
         shortcutType.InvokeMember("TargetPath", BindingFlags.SetProperty, Nothing, shortcut, New Object() {executablePath})
         shortcutType.InvokeMember("WorkingDirectory", BindingFlags.SetProperty, Nothing, shortcut, New Object() {targetFolder})
